@@ -2,7 +2,7 @@ Imports System.Web
 Imports MSXML2
 
 Public Class XMLDEngine
-    Implements IHttpHandler
+    Implements IHttpHandler, SessionState.IRequiresSessionState
 
     Public xmld As New ASPObjects
     Public Class ASPObjects
