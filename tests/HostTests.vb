@@ -54,7 +54,7 @@ Public Class HostTests
 
     <Fact> Sub DefaultPageShowsTheControls()
         Dim page = Client.GetStringAsync("Default.aspx").Result
-        For Each expected In {"Welcome. Registered: False", "USD to NIS: 4<", "EUR to GBP: 0.625<", "No code: <"}
+        For Each expected In {"Welcome. Registered: False", "USD to NIS: 4<", "EUR to GBP: 0.625<", "Unknown code: WDK:GUI.fetchurl Error: ", "No code: <"}
             Assert.Contains(expected, page)
         Next
     End Sub

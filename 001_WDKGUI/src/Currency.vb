@@ -44,6 +44,8 @@ Imports System.Web.UI.WebControls.WebControl
         ' For the defaults the marker is USDNIS=X</a>.
         Dim Source As String = FromCurrency + ToCurrency + "=X</a>"
         rates = GetResponce("http://finance.yahoo.com/m5?a=1&s=" + FromCurrency + "&t=" + ToCurrency)
+        ' A text without the pair marker, such as an error message, is shown as it is.
+        If InStrRev(rates, Source, -1, CompareMethod.Binary) = 0 Then Return rates
         ' Each cut searches from the end: after the last pair marker, before the last </b>, after
         ' the last </th><td>, before the last </td>.
         rates = Mid(rates, InStrRev(rates, Source, -1, CompareMethod.Binary) + Len(Source))

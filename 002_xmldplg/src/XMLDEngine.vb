@@ -16,7 +16,7 @@ Public Class XMLDEngine
                 Return Context.Request.ServerVariables("QUERY_STRING")
             Else
                 ' Returns "" instead of Nothing when "Key=" is absent from the raw query string.
-                If InStrRev(Context.Request.ServerVariables("QUERY_STRING"), Key & "=") > 0 Then
+                If InStrRev("&" & Context.Request.ServerVariables("QUERY_STRING"), "&" & Key & "=") > 0 Then
                     Return Context.Request.QueryString(Key)
                 Else
                     Return ""
