@@ -27,8 +27,7 @@ Public Class XMLDEngine
             Return Context.Request.ServerVariables(Key)
         End Function
         Public Function getssession(ByVal Key As String)
-            Dim value = Context.Session.Item(Key)
-            Return value
+            Return Context.Session.Item(Key)
         End Function
         Public Function setsession(ByVal Key As String, ByVal Value As String)
             Context.Session.Item(Key) = Value
@@ -36,8 +35,7 @@ Public Class XMLDEngine
             Return ""
         End Function
         Public Function sessionid() As String
-            Dim value = Context.Session.SessionID
-            Return value
+            Return Context.Session.SessionID
         End Function
 
         Public Function href(ByVal Title As String, ByVal URL As String, Optional ByVal Target As String = "_self")
@@ -85,8 +83,7 @@ Public Class XMLDEngine
         Dim xsl As IXMLDOMNode
         xsl = Xml.selectSingleNode("//processing-instruction('xml-stylesheet')")
         If xsl Is Nothing Then
-            ProcessXMLD = "Error: xml-stylesheet is not specified"
-            Return ProcessXMLD
+            Return "Error: xml-stylesheet is not specified"
         End If
 
         Dim content As String
@@ -102,8 +99,7 @@ Public Class XMLDEngine
         HRef = Prs.selectSingleNode("//proc")
         temp = HRef.getAttribute("href")
         If temp = "" Then
-            ProcessXMLD = "Error: xml-stylesheet HREF value is not specified"
-            Return ProcessXMLD
+            Return "Error: xml-stylesheet HREF value is not specified"
         End If
 
         ' MSXML requires a free-threaded document for XSLTemplate.stylesheet.
@@ -113,8 +109,7 @@ Public Class XMLDEngine
             If IO.File.Exists(temp) = False Then
                 temp = IO.Path.GetDirectoryName(FileName) & "\" & temp
                 If IO.File.Exists(temp) = False Then
-                    ProcessXMLD = "Error: xml-stylesheet HREF location is not found"
-                    Return ProcessXMLD
+                    Return "Error: xml-stylesheet HREF location is not found"
                 End If
             End If
             Xsd.load(temp)
