@@ -42,13 +42,13 @@ Imports System.Web.UI.WebControls.WebControl
     Private Function GetRates(FromCurrency As String, ToCurrency As String) As String
         Dim rates As String
         ' For the defaults the marker is USDNIS=X</a>.
-        Dim Source As String = FromCurrency + ToCurrency + "=X</a>"
+        Dim Marker As String = FromCurrency + ToCurrency + "=X</a>"
         rates = GetResponce("http://finance.yahoo.com/m5?a=1&s=" + FromCurrency + "&t=" + ToCurrency)
         ' A text without the pair marker, such as an error message, is shown as it is.
-        If InStrRev(rates, Source, -1, CompareMethod.Binary) = 0 Then Return rates
+        If InStrRev(rates, Marker, -1, CompareMethod.Binary) = 0 Then Return rates
         ' Each cut searches from the end: after the last pair marker, before the last </b>, after
         ' the last </th><td>, before the last </td>.
-        rates = Mid(rates, InStrRev(rates, Source, -1, CompareMethod.Binary) + Len(Source))
+        rates = Mid(rates, InStrRev(rates, Marker, -1, CompareMethod.Binary) + Len(Marker))
         rates = Mid(rates, 1, InStrRev(rates, "</b>", -1, CompareMethod.Binary) - 1)
         rates = Mid(rates, InStrRev(rates, "</th><td>", -1, CompareMethod.Binary) + Len("</th><td>"))
         rates = Mid(rates, 1, InStrRev(rates, "</td>", -1, CompareMethod.Binary) - 1)
